@@ -13,6 +13,9 @@ Public Class PaneTests
             "ENGLISH=1", "FTEXT01=a(b)", "FTEXT03=c", "RTEXT01=[$1]", "DTEXT01=" & Path.Combine(strDir, "grep"),
             "NRE=0", "ORE=1", "UPLOW=1", "REPASK=0", "BOOK=0", "GREPFL=*.txt", "GREPSUB=0"))
         App.Addins.Add(Path.Combine(strDir, "Excelre.xlam"))
+        For Each entries In {InterfaceFunctions.arFtxt, InterfaceFunctions.arRtxt, InterfaceFunctions.arDtxt}
+            Array.Clear(entries, 0, entries.Length)
+        Next
         App.Workbooks.Clear()
         App.Workbooks.Open(Path.Combine(strDir, "book.txt"))
         App.ActiveWorkbook.Worksheets.Add(New Excel.Worksheet("Other", {"zab"}))
