@@ -45,6 +45,10 @@ Imports System.Threading.Tasks
     Private Shared Function BRegexpVersion(ByVal version As String) As IntPtr
     End Function
 
+    <DllImport("bregonig.dll", EntryPoint:="BRegfree", CharSet:=CharSet.Unicode, CallingConvention:=CallingConvention.Cdecl)>
+    Private Shared Sub BRegfree(ByVal rx As IntPtr)
+    End Sub
+
     <UnmanagedFunctionPointer(CallingConvention.StdCall)>
     Protected Delegate Function BoSubstCallbackDelegate(ByVal kind As Integer, ByVal value As Integer, ByVal index As IntPtr) As Boolean
 #End Region
@@ -118,7 +122,10 @@ Imports System.Threading.Tasks
 
         Catch ex As Exception
 
+        Finally
+            If rp <> IntPtr.Zero Then BRegfree(rp)
         End Try
+        Marshal.FreeHGlobal(cp)
 
         ' Anything not positive, including a call that threw and left lRet at 0, counts as no
         ' match.
@@ -181,12 +188,12 @@ Imports System.Threading.Tasks
                         ' Output is one "index<TAB>length" line per match, zero-based and joined
                         ' by CRLF. Example: "ab" in "xabab" gives "1\t2" and "3\t2".
                         strMatch = strMatch & idx1 & vbTab & idx3
-                        ' A zero-length match only moves the search start by one, so the loop
-                        ' cannot keep finding the same empty match. A match as long as the whole
-                        ' text ends the loop.
+                        ' A zero-length match moves the search start one past the match, so the
+                        ' loop cannot keep finding the same empty match. A match as long as the
+                        ' whole text ends the loop.
                         If strlen - idx3 > 0 Then
                             If idx3 = 0 Then
-                                strsp = strsp + 1
+                                strsp = idx1 + 1
                             Else
                                 strsp = idx2
                             End If
@@ -204,9 +211,12 @@ Imports System.Threading.Tasks
                 End If
 
             Catch ex As Exception
-
+                blnEnd = True
+            Finally
+                If rp <> IntPtr.Zero Then BRegfree(rp)
             End Try
         Loop
+        Marshal.FreeHGlobal(cp)
 
         OngREExe = strMatch
     End Function
@@ -265,7 +275,7 @@ Imports System.Threading.Tasks
                         If lngIDX1 = IDX1 Then lngIDX2 = br.nparens
                         If strlen - idx3 > 0 Then
                             If idx3 = 0 Then
-                                strsp = strsp + 1
+                                strsp = midx1 + 1
                             Else
                                 strsp = midx2
                             End If
@@ -281,9 +291,12 @@ Imports System.Threading.Tasks
                 End If
 
             Catch ex As Exception
-
+                blnEnd = True
+            Finally
+                If rp <> IntPtr.Zero Then BRegfree(rp)
             End Try
         Loop
+        Marshal.FreeHGlobal(cp)
 
         OngRETest2 = False
 
@@ -360,7 +373,7 @@ Imports System.Threading.Tasks
                         End If
                         If strlen - idx3 > 0 Then
                             If idx3 = 0 Then
-                                strsp = strsp + 1
+                                strsp = midx1 + 1
                             Else
                                 strsp = midx2
                             End If
@@ -376,9 +389,12 @@ Imports System.Threading.Tasks
                 End If
 
             Catch ex As Exception
-
+                blnEnd = True
+            Finally
+                If rp <> IntPtr.Zero Then BRegfree(rp)
             End Try
         Loop
+        Marshal.FreeHGlobal(cp)
 
         OngREExe2 = strMatch
     End Function
@@ -435,8 +451,11 @@ Imports System.Threading.Tasks
             End If
 
         Catch ex As Exception
-
+            strMatch = strTarget
+        Finally
+            If rp <> IntPtr.Zero Then BRegfree(rp)
         End Try
+        Marshal.FreeHGlobal(cp)
 
         OngREReplace = Replace(strMatch, ChrW(2), "")
     End Function
@@ -496,7 +515,7 @@ Imports System.Threading.Tasks
                 lRet = BoSubst(Pattern, strSub, Options, cp, sp, ep2, Nothing, rp, sb)
 
                 If lRet <= 0 Then
-                    stmp = Mid(strTarget, l, j)
+                    stmp = Mid(strTarget, l + 1, j)
                 Else
                     br = DirectCast(Marshal.PtrToStructure(rp, GetType(BREGEXP)), BREGEXP)
                     If br.outp = IntPtr.Zero Then
@@ -504,17 +523,20 @@ Imports System.Threading.Tasks
                     Else
                         stmp = Marshal.PtrToStringUni(br.outp)
                     End If
-                    ' Results are joined by U+0001, the same separator NetREResult uses.
-                    If i > 0 Then
-                        strMatch = strMatch & ChrW(1)
-                    End If
-                    strMatch = strMatch & stmp
                 End If
+                ' Results are joined by U+0001, the same separator NetREResult uses.
+                If i > 0 Then
+                    strMatch = strMatch & ChrW(1)
+                End If
+                strMatch = strMatch & stmp
 
             Catch ex As Exception
 
+            Finally
+                If rp <> IntPtr.Zero Then BRegfree(rp)
             End Try
         Next i
+        Marshal.FreeHGlobal(cp)
 
         OngREResult = Replace(strMatch, ChrW(2), "")
     End Function
@@ -830,9 +852,9 @@ Imports System.Threading.Tasks
         End If
 
         Try
-            ' A visible pane is deleted before a new one is made. Finally still creates the new
-            ' pane if closing throws.
-            If ctp IsNot Nothing AndAlso ctp.Visible = True Then CloseCTP()
+            ' An earlier pane, shown or hidden, is deleted before a new one is made. Finally still
+            ' creates the new pane if closing throws.
+            If ctp IsNot Nothing Then CloseCTP()
         Finally
             uc = New UserControl1
             ctp = CustomTaskPaneFactory.CreateCustomTaskPane(uc, strTitle)
@@ -848,6 +870,7 @@ Imports System.Threading.Tasks
     Private Shared Sub DisposeCTP()
         ctp.Visible = False
         ctp.Delete()
+        ctp = Nothing
     End Sub
 
     Friend Shared Sub ReadIni()

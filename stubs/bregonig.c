@@ -1,4 +1,4 @@
-/* Stand-in for bregonig.dll, a Windows DLL: the three functions that InterfaceFunctions.vb
+/* Stand-in for bregonig.dll, a Windows DLL: the four functions that InterfaceFunctions.vb
    declares, over Debian's Oniguruma. Text is NUL-terminated UTF-16 (Oniguruma's UTF-16LE);
    offsets are pointers into the caller's text. */
 #include <stdint.h>
@@ -19,18 +19,22 @@ typedef struct {
     int nparens;
 } BREGEXP;
 
-/* The callers never free the record, so each thread reuses one. */
-static __thread BREGEXP rec;
-
 static size_t wlen(const wchar *s) { size_t n = 0; while (s[n]) n++; return n; }
 
 static int has(const wchar *opt, wchar c) { for (; opt && *opt; opt++) if (*opt == c) return 1; return 0; }
 
+/* A record is made when *rxp is NULL, reused when the caller hands it back, freed by BRegfree. */
 static BREGEXP *reset(BREGEXP **rxp) {
-    free(rec.outp); free(rec.startpp); free(rec.endpp);
-    memset(&rec, 0, sizeof rec);
-    *rxp = &rec;
-    return &rec;
+    BREGEXP *rx = *rxp ? *rxp : (*rxp = calloc(1, sizeof(BREGEXP)));
+    free(rx->outp); free(rx->startpp); free(rx->endpp);
+    memset(rx, 0, sizeof *rx);
+    return rx;
+}
+
+void BRegfree(BREGEXP *rx) {
+    if (!rx) return;
+    free(rx->outp); free(rx->startpp); free(rx->endpp);
+    free(rx);
 }
 
 /* Compiles pattern; on failure writes Oniguruma's message to msg (80 characters at most). */
@@ -89,13 +93,13 @@ int BoMatch(const wchar *pattern, const wchar *options, const wchar *strstart, c
     return r >= 0 ? 1 : (r == ONIG_MISMATCH ? 0 : r);
 }
 
-/* Appends n characters to the result being built in rec.outp. */
-static void put(size_t *len, size_t *cap, const wchar *s, size_t n) {
+/* Appends n characters to the result being built in rx->outp. */
+static void put(BREGEXP *rx, size_t *len, size_t *cap, const wchar *s, size_t n) {
     if (*len + n + 1 > *cap) {
         *cap = (*len + n + 1) * 2;
-        rec.outp = realloc(rec.outp, *cap * sizeof(wchar));
+        rx->outp = realloc(rx->outp, *cap * sizeof(wchar));
     }
-    memcpy(rec.outp + *len, s, n * sizeof(wchar));
+    memcpy(rx->outp + *len, s, n * sizeof(wchar));
     *len += n;
 }
 
@@ -115,27 +119,27 @@ int BoSubst(const wchar *pattern, const wchar *subst, const wchar *options, cons
            onig_search(reg, (const UChar *)strstart, (const UChar *)targetend, (const UChar *)pos,
                        (const UChar *)targetend, rg, ONIG_OPTION_NONE) >= 0) {
         const wchar *ms = at(strstart, rg, 0, 0), *me = at(strstart, rg, 0, 1);
-        put(&len, &cap, pos, ms - pos);
+        put(rx, &len, &cap, pos, ms - pos);
         for (const wchar *p = subst; *p; p++) {
             int g = -1;
             if (p[0] == '$' && p[1] >= '0' && p[1] <= '9') g = p[1] - '0';
             else if (p[0] == '$' && p[1] == '&') g = 0;
-            if (g < 0) { put(&len, &cap, p, 1); continue; }
+            if (g < 0) { put(rx, &len, &cap, p, 1); continue; }
             p++;
             if (g <= rx->nparens && g < rg->num_regs && rg->beg[g] >= 0)
-                put(&len, &cap, at(strstart, rg, g, 0), at(strstart, rg, g, 1) - at(strstart, rg, g, 0));
+                put(rx, &len, &cap, at(strstart, rg, g, 0), at(strstart, rg, g, 1) - at(strstart, rg, g, 0));
         }
         count++;
         pos = me;
         if (me == ms) {
-            if (ms < targetend) put(&len, &cap, ms, 1);
+            if (ms < targetend) put(rx, &len, &cap, ms, 1);
             pos = ms + 1;
         }
         if (!global) break;
     }
-    if (pos < targetend) put(&len, &cap, pos, targetend - pos);
-    if (len == 0) { free(rec.outp); rec.outp = NULL; }
-    else { rec.outp[len] = 0; rx->outendp = rec.outp + len; }
+    if (pos < targetend) put(rx, &len, &cap, pos, targetend - pos);
+    if (len == 0) { free(rx->outp); rx->outp = NULL; }
+    else { rx->outp[len] = 0; rx->outendp = rx->outp + len; }
     onig_region_free(rg, 1);
     onig_free(reg);
     return count;

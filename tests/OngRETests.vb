@@ -45,6 +45,9 @@ Public Class OngRETests
         re.Pattern = "x*"
         Assert.Equal("0" & vbTab & "0" & vbCrLf & "1" & vbTab & "0" & vbCrLf & "2" & vbTab & "0", re.OngREExe("ab"))
         Assert.Equal("-a-b-", re.OngREReplace("ab", "-"))
+        re.Pattern = "(?=b)"
+        Assert.Equal("1" & vbTab & "0" & vbCrLf & "3" & vbTab & "0", re.OngREExe("abab"))
+        Assert.False(re.OngRETest2("abab", 3, 0))
     End Sub
 
     <Fact> Sub EmptyReplacementRemovesMatches()
@@ -59,5 +62,22 @@ Public Class OngRETests
         Assert.Equal("", re.OngREExe("x"))
         Assert.False(re.OngRETest2("x", 1, 0))
         Assert.Equal("", re.OngREResult("x", "y"))
+    End Sub
+
+    ' Run where bregonig cannot be loaded: each call ends, and Replace gives the text back.
+    <Fact> Sub MissingLibraryEndsAndKeepsTheText()
+        Dim strDir = Folder()
+        Directory.CreateDirectory(strDir)
+        For Each strFile In {"NetRENetRE.dll", "Stubs.dll", "Tests.dll", "xunit.core.dll"}
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, strFile), Path.Combine(strDir, strFile))
+        Next
+        Dim domain = AppDomain.CreateDomain("NoLibrary", Nothing, New AppDomainSetup With {.ApplicationBase = strDir})
+        Assert.True(Task.Run(Sub() domain.DoCallBack(AddressOf CallWithoutLibrary)).Wait(5000))
+        Assert.Equal("False|xa", domain.GetData("result"))
+    End Sub
+
+    Private Shared Sub CallWithoutLibrary()
+        Dim re As New InterfaceFunctions With {.Pattern = "a"}
+        AppDomain.CurrentDomain.SetData("result", re.OngREExe("xa") & re.OngREExe2("xa", 1, 0) & re.OngRETest2("xa", 1, 0) & "|" & re.OngREReplace("xa", "b"))
     End Sub
 End Class
