@@ -101,7 +101,6 @@ Imports System.Threading.Tasks
         ' Buffer of 80 chars for the library's message text.
         Dim sb As New StringBuilder(80)
 
-        Dim strRe As String = Pattern
         Options = ""
         If IgnoreCase Then Options = "i"
 
@@ -144,7 +143,6 @@ Imports System.Threading.Tasks
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
 
-        Dim strRe As String = Pattern
         Options = ""
         If IgnoreCase Then Options = "i"
 
@@ -232,7 +230,6 @@ Imports System.Threading.Tasks
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
 
-        Dim strRe As String = Pattern
         Options = ""
         If IgnoreCase Then Options = "i"
 
@@ -315,7 +312,6 @@ Imports System.Threading.Tasks
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
 
-        Dim strRe As String = Pattern
         Options = ""
         If IgnoreCase Then Options = "i"
 
@@ -410,7 +406,6 @@ Imports System.Threading.Tasks
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
 
-        Dim strRe As String = Pattern
         ' "g" replaces every occurrence. OngREResult leaves it out because each of its calls
         ' covers one match span only.
         Options = "g"
@@ -471,7 +466,6 @@ Imports System.Threading.Tasks
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
 
-        Dim strRe As String = Pattern
         Options = ""
         If IgnoreCase Then Options = "i"
 
