@@ -95,7 +95,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim rp As IntPtr
         Dim lRet As Integer
         ' Buffer of 80 chars for the library's message text.
@@ -113,11 +113,11 @@ Imports System.Threading.Tasks
         ' Offsets are in UTF-16 code units, so char index n sits at byte offset 2n. Example: index
         ' 5 is cp + 10.
         sp = cp + strsp * Len(New Char)
-        ep2 = cp + strlen * Len(New Char)
+        ep = cp + strlen * Len(New Char)
         rp = IntPtr.Zero
 
         Try
-            lRet = BoMatch(Pattern, Options, cp, sp, ep2, False, rp, sb)
+            lRet = BoMatch(Pattern, Options, cp, sp, ep, False, rp, sb)
 
         Catch ex As Exception
 
@@ -139,7 +139,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
 
@@ -162,11 +162,11 @@ Imports System.Threading.Tasks
 
         Do Until blnEnd
             sp = cp + strsp * Len(New Char)
-            ep2 = cp + strlen * Len(New Char)
+            ep = cp + strlen * Len(New Char)
             rp = IntPtr.Zero
 
             Try
-                lRet = BoMatch(Pattern, Options, cp, sp, ep2, False, rp, sb)
+                lRet = BoMatch(Pattern, Options, cp, sp, ep, False, rp, sb)
 
                 If lRet > 0 Then
                     Dim br As BREGEXP = DirectCast(Marshal.PtrToStructure(rp, GetType(BREGEXP)), BREGEXP)
@@ -225,7 +225,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
@@ -250,11 +250,11 @@ Imports System.Threading.Tasks
 
         Do Until blnEnd
             sp = cp + strsp * Len(New Char)
-            ep2 = cp + strlen * Len(New Char)
+            ep = cp + strlen * Len(New Char)
             rp = IntPtr.Zero
 
             Try
-                lRet = BoMatch(Pattern, Options, cp, sp, ep2, False, rp, sb)
+                lRet = BoMatch(Pattern, Options, cp, sp, ep, False, rp, sb)
 
                 If lRet > 0 Then
                     br = DirectCast(Marshal.PtrToStructure(rp, GetType(BREGEXP)), BREGEXP)
@@ -307,7 +307,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
@@ -333,11 +333,11 @@ Imports System.Threading.Tasks
 
         Do Until blnEnd
             sp = cp + strsp * Len(New Char)
-            ep2 = cp + strlen * Len(New Char)
+            ep = cp + strlen * Len(New Char)
             rp = IntPtr.Zero
 
             Try
-                lRet = BoMatch(Pattern, Options, cp, sp, ep2, False, rp, sb)
+                lRet = BoMatch(Pattern, Options, cp, sp, ep, False, rp, sb)
 
                 If lRet > 0 Then
                     br = DirectCast(Marshal.PtrToStructure(rp, GetType(BREGEXP)), BREGEXP)
@@ -401,7 +401,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
@@ -423,14 +423,14 @@ Imports System.Threading.Tasks
         strsp = 0
         strlen = strTarget.Length
         sp = cp + strsp * Len(New Char)
-        ep2 = cp + strlen * Len(New Char)
+        ep = cp + strlen * Len(New Char)
 
         Dim rp As IntPtr = IntPtr.Zero
 
         Dim strMatch As String = ""
 
         Try
-            lRet = BoSubst(Pattern, strSub, Options, cp, sp, ep2, Nothing, rp, sb)
+            lRet = BoSubst(Pattern, strSub, Options, cp, sp, ep, Nothing, rp, sb)
 
             ' With no substitution the text comes back unchanged. A null outp means the whole
             ' result is empty.
@@ -461,7 +461,7 @@ Imports System.Threading.Tasks
         Dim strsp As Integer
         Dim strlen As Integer
         Dim sp As IntPtr
-        Dim ep2 As IntPtr
+        Dim ep As IntPtr
         Dim lRet As Integer
         Dim sb As New StringBuilder(80)
         Dim br As BREGEXP = New BREGEXP
@@ -501,12 +501,12 @@ Imports System.Threading.Tasks
             strsp = l
             strlen = k
             sp = (cp) + (strsp * Len(New Char))
-            ep2 = (cp) + (strlen * Len(New Char))
+            ep = (cp) + (strlen * Len(New Char))
 
             Dim rp As IntPtr = IntPtr.Zero
 
             Try
-                lRet = BoSubst(Pattern, strSub, Options, cp, sp, ep2, Nothing, rp, sb)
+                lRet = BoSubst(Pattern, strSub, Options, cp, sp, ep, Nothing, rp, sb)
 
                 If lRet <= 0 Then
                     stmp = Mid(strTarget, l + 1, j)
