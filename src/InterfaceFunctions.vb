@@ -500,8 +500,8 @@ Imports System.Threading.Tasks
             ' cp+6 to cp+10.
             strsp = l
             strlen = k
-            sp = (cp) + (strsp * Len(New Char))
-            ep = (cp) + (strlen * Len(New Char))
+            sp = cp + strsp * Len(New Char)
+            ep = cp + strlen * Len(New Char)
 
             Dim rp As IntPtr = IntPtr.Zero
 
