@@ -868,13 +868,13 @@ Imports System.Threading.Tasks
     End Sub
 
     Friend Shared Sub ReadIni()
-        Dim aX As Object = GetObject(Nothing, "Excel.Application")
-        Dim objAddins As Object = aX.Addins("Excelre")
+        Dim app As Object = GetObject(Nothing, "Excel.Application")
+        Dim objAddins As Object = app.Addins("Excelre")
         ' The INI file is looked for in the folder of the installed "Excelre" add-in.
         Dim strIniPath As String = CStr(objAddins.Path & "\Excelre.ini")
 
         ReleaseCOMObj(objAddins)
-        ReleaseCOMObj(aX)
+        ReleaseCOMObj(app)
 
         Dim intFree As Integer = FreeFile()
         FileOpen(intFree, strIniPath, OpenMode.Input)
