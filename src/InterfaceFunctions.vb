@@ -869,11 +869,11 @@ Imports System.Threading.Tasks
 
     Friend Shared Sub ReadIni()
         Dim app As Object = GetObject(Nothing, "Excel.Application")
-        Dim objAddins As Object = app.Addins("Excelre")
+        Dim objAddin As Object = app.Addins("Excelre")
         ' The INI file is looked for in the folder of the installed "Excelre" add-in.
-        Dim strIniPath As String = CStr(objAddins.Path & "\Excelre.ini")
+        Dim strIniPath As String = CStr(objAddin.Path & "\Excelre.ini")
 
-        ReleaseCOMObj(objAddins)
+        ReleaseCOMObj(objAddin)
         ReleaseCOMObj(app)
 
         Dim intFree As Integer = FreeFile()
