@@ -818,7 +818,7 @@ Imports System.Threading.Tasks
         For i = 0 To m.Count - 1
             If i > 0 Then strMatch = strMatch & ChrW(1)
             ' Result expands substitutions such as $1 separately for each match.
-            strMatch = strMatch & m(CInt(i)).Result(strReplace)
+            strMatch = strMatch & m(i).Result(strReplace)
         Next
         m = Nothing
         objREG = Nothing
